@@ -1,6 +1,6 @@
 Public Class SetupChat
-    Private chatColor As Color = Color.Red
-    Private username As String = "Username"
+    Public chatColor As Color = Color.Red
+    Public username As String = "Username"
     Public Sub New()
 
         ' This call is required by the designer.
