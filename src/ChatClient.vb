@@ -156,6 +156,7 @@ Public Class ChatClient
             Using channelChanged As New ManualResetEventSlim(initialState:=False)
                 ' Channel subscriptions are wired before Join, so the join event is not missed.
                 AddHandler client.LocalUser.JoinedChannel, AddressOf IrcClient_LocalUser_JoinedChannel
+                AddHandler client.LocalUser.LeftChannel, AddressOf IrcClient_LocalUser_LeftChannel
                 AddHandler client.LocalUser.JoinedChannel, Sub() channelChanged.Set()
                 client.Channels.Join("#FYM") 'Restrict players to the use of only one game message channel
                 If Not channelChanged.Wait(5000) Then
@@ -179,9 +180,10 @@ Public Class ChatClient
         ' attempts.
         StopReconnectTimer()
 
-        ' The drop handler is attached only after a full join, so failures during the attempts
-        ' above do not start a second reconnect.
+        ' The drop and error handlers are attached only after a full join, so failures during the
+        ' attempts above do not start a second reconnect.
         AddHandler client.Disconnected, AddressOf IrcClient_UnexpectedDisconnect
+        AddHandler client.Error, AddressOf PotentialDisconnect_Handler
 
         ' This is a one-shot timer with an Infinite period. RequestUserList re-arms it itself.
         userListTimer = New System.Threading.Timer(AddressOf RequestUserList, Nothing, WAIT_BEFORE_FIRST_LIST, Timeout.Infinite)
