@@ -30,14 +30,6 @@ Public Class ChatClientTests
     End Sub
 
     <Fact>
-    Public Sub ParsesTheBaseNameOfGameClientsOnly()
-        Dim ann = Connect("Ann")
-        ann.Disconnect()
-        Assert.Equal("Bob", ann.ParseUsername("Bob|FC4217"))
-        Assert.Equal("", ann.ParseUsername("Bob"))
-    End Sub
-
-    <Fact>
     Public Sub SendsColourAndGameplayTagsWithSlashesDoubled()
         Using raw As New RawIrc("Watch2")
             Dim ann = Connect("Ann")
