@@ -353,8 +353,14 @@ Public Class ChatClient
         End If
         colorStartIndex = colorStartIndex + "<color>".Length
         Dim colorEndTagEndIndex = colorEndIndex + "</color>".Length
-        Dim colorString = messageText.Substring(colorStartIndex, colorEndIndex - colorStartIndex)
-        Dim userColor = Color.FromArgb(CInt(colorString))
+        ' Colour data out of order or not a number is treated as missing.
+        Dim colorValue As Integer
+        If colorEndIndex < colorStartIndex OrElse
+            Not Integer.TryParse(messageText.Substring(colorStartIndex, colorEndIndex - colorStartIndex), colorValue) Then
+            Debug.Print("Message has no color data: " & messageText)
+            Exit Sub
+        End If
+        Dim userColor = Color.FromArgb(colorValue)
         ' The text after "</color>" is kept and "//" is turned back into "/", which reverses the
         ' encoding in SendRawMessage.
         messageText = messageText.Substring(colorEndTagEndIndex).Replace("//", "/")

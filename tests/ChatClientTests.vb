@@ -44,14 +44,19 @@ Public Class ChatClientTests
     <Fact>
     Public Sub ReceivesGameClientMessagesInTheirColourOnly()
         Dim ann = Connect("Ann")
+        Dim clientField = GetType(ChatClient).GetField("client", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim signedOn = clientField.GetValue(ann)
         Try
             Using raw As New RawIrc("Plain")
                 raw.Send("PRIVMSG #FYM :<color>-16711936</color>from a plain nick")
                 raw.Send("NICK Raw|FC0001")
                 raw.Send("PRIVMSG #FYM :no colour")
+                raw.Send("PRIVMSG #FYM :<color>blue</color>not a number")
+                raw.Send("PRIVMSG #FYM :</color>-1<color>out of order")
                 raw.Send("PRIVMSG #FYM :<color>-16711936</color>a//b")
                 Assert.True(WaitFor(Function() HasMessage(ann, "Raw", "a/b")))
             End Using
+            Assert.Same(signedOn, clientField.GetValue(ann))
             Dim received = ann.messageHistory.Where(Function(m) m.username <> "Server").ToList()
             Assert.Equal(1, received.Count)
             Assert.Equal(-16711936, received(0).messageColor.ToArgb())
@@ -132,9 +137,10 @@ Public Class ChatClientTests
     Public Sub ReconnectsAndRejoinsAfterAClientError()
         Using raw As New RawIrc("Raw|FC0002")
             Dim ann = Connect("Ann")
+            AddHandler ann.MessageReceived, Sub(sender, m) If m.message = "fail" Then Throw New InvalidOperationException()
             Try
                 Dim firstJoin = raw.WaitForLine(Function(l) l.StartsWith(":Ann|FC") AndAlso l.Contains(" JOIN "))
-                raw.Send("PRIVMSG #FYM :<color>not a colour</color>hi")
+                raw.Send("PRIVMSG #FYM :<color>-1</color>fail")
                 raw.WaitForLine(Function(l) l.StartsWith(":Ann|FC") AndAlso l.Contains(" QUIT "))
                 raw.WaitForLine(Function(l) l.StartsWith(":Ann|FC") AndAlso l.Contains(" JOIN ") AndAlso l <> firstJoin)
                 Assert.True(WaitFor(Function() ann.IsConnected))
