@@ -508,9 +508,9 @@ Public Class ChatClient
 #Region "Handling reconnection"
 
     Public Sub StartReconnectTimer()
-        ' System.Timers.Timer repeats by default, so this fires every 5 s until StopReconnectTimer
-        ' runs after a successful connect.
-        reconnectTimer = New System.Timers.Timer(TIME_BETWEEN_RECONNECT_TRIES)
+        ' The timer fires once; each failed attempt starts it again, so attempts never overlap and
+        ' one follows 5 s after the last until StopReconnectTimer runs after a successful connect.
+        reconnectTimer = New System.Timers.Timer(TIME_BETWEEN_RECONNECT_TRIES) With {.AutoReset = False}
         AddHandler reconnectTimer.Elapsed, AddressOf ReconnectTimer_Elapsed
         reconnectTimer.Start()
     End Sub
@@ -526,6 +526,7 @@ Public Class ChatClient
             ConnectToServer(0)
         Catch ex As TimeoutException
             'Keep trying to reconnect
+            reconnectTimer.Start()
         End Try
     End Sub
 
