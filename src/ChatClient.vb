@@ -190,6 +190,7 @@ Public Class ChatClient
     End Sub
 
     Public Sub Disconnect()
+        StopReconnectTimer()
         If Not IsNothing(userListTimer) Then userListTimer.Dispose()
         If Not IsNothing(client) Then
             Using clientLeft As New ManualResetEventSlim(initialState:=False)

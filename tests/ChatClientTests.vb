@@ -157,14 +157,18 @@ Public Class ChatClientTests
         Using relay As New Relay()
             relay.Open()
             Dim ann = Connect("Ann", "127.0.0.2")
-            Dim unable = False
+            Dim quitter = Connect("Quitter", "127.0.0.2")
+            Dim unable = False, quitterUnable = False
             AddHandler ann.UnableToReconnect, Sub() unable = True
+            AddHandler quitter.UnableToReconnect, Sub() quitterUnable = True
             Try
                 relay.Cut()
-                Assert.True(WaitFor(Function() unable, 25))
+                Assert.True(WaitFor(Function() unable AndAlso quitterUnable, 25))
                 Assert.False(ann.IsConnected)
+                quitter.Disconnect()
                 relay.Open()
                 Assert.True(WaitFor(Function() ann.IsConnected, 10))
+                Assert.False(WaitFor(Function() quitter.IsConnected, 3))
                 Using raw As New RawIrc("Watch3")
                     ann.SendChatMessage("back")
                     raw.WaitForLine(Function(l) l.EndsWith("(1)  back"))
