@@ -120,6 +120,8 @@ Public Class ChatClient
             ' sign on more than once without a nick clash, and ParseUsername recovers "Bob" from
             ' it.
             IRCUsernameUnique = String.Format("{0}{1}{2}", IRCUsernameBase, FYMClientIdentifier, DateTime.Now.ToString("ssff"))
+            ' A client left connected by a timed-out attempt is closed before it is replaced.
+            If Not IsNothing(client) AndAlso client.IsConnected Then client.Disconnect()
             client = New StandardIrcClient()
             ' Nothing turns off IrcDotNet's outgoing message throttling for this client.
             client.FloodPreventer = Nothing
@@ -383,6 +385,7 @@ Public Class ChatClient
             Exit Sub
         End If
 
+        RemoveHandler e.ChannelUser.User.Quit, AddressOf IrcClient_User_UserLeft
         AddHandler e.ChannelUser.User.Quit, AddressOf IrcClient_User_UserLeft
 
         ' One entry is kept per base name, even when several nicks share it.
@@ -443,6 +446,7 @@ Public Class ChatClient
                 Debug.Print("Non-client username: " & channelUser.User.NickName)
                 Continue For
             End If
+            RemoveHandler channelUser.User.Quit, AddressOf IrcClient_User_UserLeft
             AddHandler channelUser.User.Quit, AddressOf IrcClient_User_UserLeft
             If Not usersOnline.Contains(parsedUsername) Then
                 usersOnline.Add(parsedUsername)
