@@ -105,12 +105,9 @@ Public Class ChatWindow
     End Sub
 
     Public Sub AddRawTextToHistory(ByVal messageText As String, ByVal messageColor As Color)
-        'Text needed to be added.
-        Dim extraText = vbCrLf
-        messageText = messageText + extraText
+        messageText = messageText + vbCrLf
 
         Dim atBottom = IsAtBottom(ChatHistoryTextBox)
-        Dim isFocused = ChatHistoryTextBox.Focused
         Dim prevSelectionStart = ChatHistoryTextBox.SelectionStart
         Dim prevSelectionLength = ChatHistoryTextBox.SelectionLength
         ' A reader who has text selected counts as not at the bottom, so new messages do not
