@@ -251,7 +251,7 @@ Public Class ChatClient
 
         ' The wire format is "<color>ARGB</color>text". Color.Red gives "<color>-65536</color>".
         ' Slashes are doubled here and undoubled on receipt.
-        Dim messageToSend As String = String.Format("<color>{0}</color>{1}", CStr(IRCUserColor.ToArgb), messageText.Replace("/", "//"))
+        Dim messageToSend As String = String.Format("<color>{0}</color>{1}", IRCUserColor.ToArgb, messageText.Replace("/", "//"))
         If isGameplayMessage Then
             messageToSend = gameplayMessageTag & messageToSend
         End If
@@ -301,7 +301,6 @@ Public Class ChatClient
 
 #Region "(SERVER) Event handlers"
     Public Sub IrcClient_Connected(ByVal sender As Object, ByVal e As EventArgs)
-        Dim connectionClient = DirectCast(sender, IrcClient)
     End Sub
 #End Region
 #Region "(CHANNEL) Event handlers"
